@@ -748,7 +748,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MessageBox.Show("Ocorreu o Erro: " & Err.Description & " - Rotina: lSaveImportacaoArquivoRetornoBancoDoBrasil" & "", "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show("Ocorreu o Erro: " & Err.Description & " - Rotina: lSaveImportacaoArquivoRetornoSicoobPix" & "", "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
     End Function

@@ -1,0 +1,6 @@
+Namespace RegraNegocio
+
+    Public Class regraNegocioGlobal
+    End Class
+
+End Namespace
