@@ -1373,7 +1373,7 @@ Public Class classGlobalRetornoBanco
                                         For Each itemNotaCancelada As entidadeNf In objNf_CANCELADA
 
                                             ' regra para pagamento de faturas canceladas ...
-                                            If {"P", "C", "J", "R"}.Contains(objNew.FLGST) = False Then
+                                            If {"P", "C", "J", "R"}.Contains(itemNotaCancelada.FLGST) = False Then
 
                                                 strCodRef = $"{itemNotaCancelada.NUMNF} - {itemNotaCancelada.MESANO} - LIQUIDADO"
 

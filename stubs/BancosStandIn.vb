@@ -74,7 +74,8 @@ Public Module BancosStandIn
         Dim strCorpo As String = New StreamReader(objPedido.InputStream).ReadToEnd()
 
         If strUltimo = "token" Then
-            Dim objForm = Web.HttpUtility.ParseQueryString(strCorpo)
+            Dim objForm As Dictionary(Of String, String) = strCorpo.Split("&"c).Select(Function(p) p.Split("="c)).ToDictionary(
+                Function(p) p(0), Function(p) Uri.UnescapeDataString(p.Last().Replace("+", " ")))
             Dim objBanco As JToken = Dados(strBanco)
             Dim blnValido As Boolean
             Select Case strBanco
