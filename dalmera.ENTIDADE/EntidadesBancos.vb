@@ -90,3 +90,15 @@ Public Class entidadeArquivoRetornoBancoDoBrasil
         Public Property dataVencimento As String
     End Class
 End Class
+
+Public Class entidadeArquivoRetornoCaixaEconomica
+    Public Property boletos As List(Of Boleto)
+
+    Public Class Boleto
+        Public Property nossoNumero As String
+        Public Property situacao As String
+        Public Property valorPago As Double
+        Public Property dataPagamento As Date
+        Public Property dataVencimento As Date
+    End Class
+End Class

@@ -44,4 +44,6 @@ INSERT INTO configuracoes (nome, tipo, valor) VALUES
     ('CLIENTID.CAIXAECONOMICA', 'String', 'dalmera-caixa'),
     ('CLIENTSECRET.CAIXAECONOMICA', 'String', 'segredo-caixa'),
     ('URL.COBRANCA.CAIXAECONOMICA', 'String', 'http://127.0.0.1:18085/caixa/cobranca'),
-    ('CODIGOBENEFICIARIO.CAIXAECONOMICA', 'String', '123456');
+    ('CODIGOBENEFICIARIO.CAIXAECONOMICA', 'String', '123456'),
+    ('CAMINHO.DOWNLOADARQUIVOMOVIMENTACAO.CAIXAECONOMICA', 'String', '/var/tmp/dalmera/caixaeconomica/download/'),
+    ('CAMINHO.MOVEDOWNLOADARQUIVOMOVIMENTACAO.CAIXAECONOMICA', 'String', '/var/tmp/dalmera/caixaeconomica/arquivo/');

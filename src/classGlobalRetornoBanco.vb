@@ -1036,15 +1036,197 @@ Public Class classGlobalRetornoBanco
 
     End Function
 
+    ''' <summary>
+    ''' This lists the beneficiary's paid boletos. ListarBoletos saves the result to the
+    ''' download folder and returns its name, which comes back ";"-terminated.
+    ''' </summary>
     Public Function RetornoCaixaEconomica(ByRef intIdServico As Integer) As String
 
+        Dim strRetorno As String = String.Empty
+        Dim strUrlToken As String = String.Empty
+        Dim strClientID As String = String.Empty
+        Dim strClientSecret As String = String.Empty
+        Dim strUrlCobranca As String = String.Empty
+        Dim strCodigoBeneficiario As String = String.Empty
+        Dim strToken As String = String.Empty
+        Dim strResultado As String = String.Empty
+        Dim objServicos As entidadeServicos = Nothing
+        Dim objRepositorioServicos As repositorioServicos = Nothing
+        Dim objRegraNegocio As regraNegocioCaixaEconomica = Nothing
+
+        Try
+
+            objServicos = New entidadeServicos
+            objRepositorioServicos = New repositorioServicos
+            objRegraNegocio = New regraNegocioCaixaEconomica
+
+            strUrlToken = GetConfig("URL.TOKEN.CAIXAECONOMICA", Nothing, Nothing, "")
+            strClientID = GetConfig("CLIENTID.CAIXAECONOMICA", Nothing, Nothing, "")
+            strClientSecret = GetConfig("CLIENTSECRET.CAIXAECONOMICA", Nothing, Nothing, "")
+            strUrlCobranca = GetConfig("URL.COBRANCA.CAIXAECONOMICA", Nothing, Nothing, "")
+            strCodigoBeneficiario = GetConfig("CODIGOBENEFICIARIO.CAIXAECONOMICA", Nothing, Nothing, "")
+
+            'Gerar token caixa economica
+            strToken = objRegraNegocio.GerarToken(strUrlToken, strClientID, strClientSecret)
+
+            'Listar boletos pagos
+            strResultado = objRegraNegocio.ListarBoletos(
+                strUrlCobranca,
+                strToken,
+                strCodigoBeneficiario,
+                GetConfig("CAMINHO.DOWNLOADARQUIVOMOVIMENTACAO.CAIXAECONOMICA", Nothing, Nothing, "")
+            )
+
+            ' A blank result is skipped so that no empty name reaches the ";" list.
+            If Not String.IsNullOrWhiteSpace(strResultado) Then
+                strRetorno = strRetorno + strResultado + ";"
+            End If
+
+            Return strRetorno
+
+        Catch ex As Exception
+            objServicos.ID = intIdServico
+            objRepositorioServicos.Update_Erro(objServicos)
+            MessageBox.Show("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoCaixaEconomica" & "", "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End Try
+
     End Function
 
+    ''' <summary>
+    ''' Files whose names contain "JSON_BOLETO_" are parsed as boleto lists, saved and then
+    ''' moved to the archive folder. All other files are deleted.
+    ''' </summary>
     Public Function ImportacaoArquivoRetornoCaixaEconomica(ByRef strNomeArquivoRetorno As String, ByRef intIdServico As Integer)
 
+        Dim objServicos As New entidadeServicos
+        Dim objRepositorioServicos As New repositorioServicos
+
+        Try
+
+            ' This drops the trailing ";" added by RetornoCaixaEconomica.
+            Dim strNomeArquivoUltra As String = strNomeArquivoRetorno.Remove(strNomeArquivoRetorno.Length - 1)
+            Dim arrNomeArquivoRetorno As String() = strNomeArquivoUltra.Split(";")
+
+            For Each nomeArquivo In arrNomeArquivoRetorno
+
+                Dim strCaminhoDirBuscarArquivo As String = GetConfig("CAMINHO.DOWNLOADARQUIVOMOVIMENTACAO.CAIXAECONOMICA", Nothing, Nothing, "") + nomeArquivo
+                Dim strCaminhoMoverArquivo As String = GetConfig("CAMINHO.MOVEDOWNLOADARQUIVOMOVIMENTACAO.CAIXAECONOMICA", Nothing, Nothing, "") + nomeArquivo
+
+                If File.Exists(strCaminhoDirBuscarArquivo) Then
+
+                    If nomeArquivo.ToString().ToUpper() Like "*JSON_BOLETO_*" Then
+
+                        ' ListarBoletos saves the reply on one line.
+                        Dim strResultado As String = File.ReadAllText(strCaminhoDirBuscarArquivo)
+
+                        If Not String.IsNullOrWhiteSpace(strResultado) Then
+
+                            'Carrega arquivo json boletos
+                            Dim obj As Object = JsonConvert.DeserializeObject(Of entidadeArquivoRetornoCaixaEconomica)(strResultado)
+
+                            If obj.boletos.Count > 0 Then
+                                lSaveImportacaoArquivoRetornoCaixaEconomica(obj, "RETORNOBOLETOSCAIXA", intIdServico)
+                            End If
+
+                        End If
+
+                        File.Move(strCaminhoDirBuscarArquivo, strCaminhoMoverArquivo)
+                    Else
+                        File.Delete(strCaminhoDirBuscarArquivo)
+                    End If
+
+                End If
+
+            Next
+
+        Catch ex As Exception
+            objServicos.ID = intIdServico
+            objRepositorioServicos.Update_Erro(objServicos)
+            MessageBox.Show("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoCaixaEconomica" & "", "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End Try
+
     End Function
 
+    ''' <summary>
+    ''' For each paid boleto, the invoices sharing its nossoNumero are found and settled with
+    ''' the boleto's payment and due dates. The listing already carries the payment date, so
+    ''' there is no per-title call.
+    ''' </summary>
     Public Function lSaveImportacaoArquivoRetornoCaixaEconomica(ByRef vList As Object, ByRef strNomeArquivoRetorno As String, ByRef intIdServico As Integer)
+
+        Dim objBanco As New entidadeBanco
+        Dim objNfPix As New entidadeNfPix
+        Dim objRepositorioNfPix As New repositorioNfPix
+        Dim objServicos As New entidadeServicos
+        Dim objRepositorioServicos As New repositorioServicos
+        Dim objLogServicos As New entidadeLogServicos
+        Dim objRepositorioLogServicos As New repositorioLogServicos
+
+        Try
+
+            If strNomeArquivoRetorno = "RETORNOBOLETOSCAIXA" Then
+
+                intCountGeral = 0
+                intCountExecutado = 0
+
+                For Each item In vList.boletos
+
+                    Try
+
+                        If item.situacao = "PAGO" Then
+
+                            objNfPix.NOSSONUMERO = item.nossoNumero
+
+                            Dim obj As Object = objRepositorioNfPix.Select(objNfPix)
+
+                            If obj.Count <> 0 Then
+
+                                For Each itemNfPix As entidadeNfPix In obj
+
+                                    objBanco.NRBCO = "104"
+                                    objBanco = CarregaDadosBanco(objBanco)
+
+                                    ArquivoRetornoLiquidacoes(Convert.ToString(itemNfPix.NUMNF),
+                                                              item.valorPago,
+                                                              item.dataPagamento,
+                                                              item.dataVencimento,
+                                                              "CAIXA ECONOMICA",
+                                                              objBanco.BAN_ID,
+                                                              intIdServico)
+
+                                    intCountGeral += 1
+
+                                Next
+
+                            End If
+
+                        End If
+
+                    Catch ex As Exception
+                        objLogServicos.IDSERVICO = 1
+                        objLogServicos.NOME = "Serviço Retorno Bancos - CAIXA ECONOMICA"
+                        objLogServicos.DATA = DateTime.Now
+                        objLogServicos.ERRO = $"NOSSONUMERO = {item.nossoNumero} - VALOR LIQUIDO = {item.valorPago} - DATA LIQUIDAÇÃO = {item.dataPagamento}"
+                        objRepositorioLogServicos.Insert(objLogServicos)
+                    End Try
+
+                Next
+
+                objServicos.QTDTOTAL = intCountGeral
+                objServicos.ID = intIdServico
+                objRepositorioServicos.Update_1(objServicos)
+
+                objServicos.QTDEXECUTADO = intCountExecutado
+                objServicos.ID = intIdServico
+                objRepositorioServicos.Update_2(objServicos)
+
+            End If
+
+        Catch ex As Exception
+            objServicos.ID = intIdServico
+            objRepositorioServicos.Update_Erro(objServicos)
+            MessageBox.Show("Ocorreu o Erro: " & Err.Description & " - Rotina: lSaveImportacaoArquivoRetornoCaixaEconomica" & "", "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End Try
 
     End Function
 

@@ -140,6 +140,10 @@ Public Module BancosStandIn
                 objBoleto("codigoEstadoTituloCobranca") = 7
                 Return New JObject From {{"numeroContratoCobranca", LerJson(strCorpo)("numeroConvenio")}, {"dataBaixa", Date.Today.ToString("dd.MM.yyyy")}}
             Case "caixa"
+                If strUltimo = "boletos" Then
+                    objRegistros = New JArray(Dados("caixa")("boletos").Where(Function(b) b.Value(Of String)("situacao") = objQuery("situacao")))
+                    Return New JObject From {{"codigoBeneficiario", objQuery("codigoBeneficiario")}, {"boletos", objRegistros}}
+                End If
                 If strUltimo = "baixa" Then
                     Dim objBoleto As JToken = Registro("caixa", "boletos", "nossoNumero", strAnterior)
                     If objBoleto Is Nothing Then Return Falha(intStatus, 404, "boleto inexistente")

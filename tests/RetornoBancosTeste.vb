@@ -79,4 +79,19 @@ Public Class RetornoBancosTeste
         Assert.Equal(6, dalmera.Stubs.BancosStandIn.Dados.SelectToken("sicoob.boletos[?(@.nossoNumero == 'NN5002')].tipo").ToObject(Of Integer)())
     End Sub
 
+    <Fact>
+    Public Sub CaixaEconomicaLiquidaOBoletoPagoComASuaData()
+        Fatura(6001, #12/10/2026#, 100D, strNossoNumero:="14000000000006001", strBanco:="CAIXA ECONOMICA")
+        Fatura(6002, #12/10/2026#, 100D, strNossoNumero:="14000000000006002", strBanco:="CAIXA ECONOMICA")
+        Dim strBoleto As String = "{{""nossoNumero"":""{0}"",""situacao"":""{1}"",""valorPago"":100.0,""dataPagamento"":""2026-12-13"",""dataVencimento"":""2026-12-10""}}"
+        Using Bancos($"{{""caixa"":{{""clientId"":""dalmera-caixa"",""clientSecret"":""segredo-caixa"",""boletos"":[{String.Format(strBoleto, "14000000000006001", "PAGO")},{String.Format(strBoleto, "14000000000006002", "EM ABERTO")}]}}}}")
+            Executar("CAIXA ECONOMICA")
+        End Using
+
+        Assert.Equal(1, Contar("nf", "numnf = 6001 AND flgst = 'P' AND datapag = '2026-12-13' AND banarrec = 3 AND banident = 'CAIXA ECONOMICA'"))
+        Assert.Equal("A", Situacao(6002))
+        Assert.Single(Directory.GetFiles(Pasta & "CAIXAECONOMICA/arquivo/", "JSON_BOLETO_*.json"))
+        Assert.Equal(1, Contar("servicos", "nome = 'Serviço Retorno Bancos - CAIXA ECONOMICA' AND executado AND NOT erro AND qtdtotal = 1 AND qtdexecutado = 1"))
+    End Sub
+
 End Class
