@@ -51,18 +51,20 @@ Public Class RetornoBancosTeste
     End Sub
 
     <Fact>
-    Public Sub BancoDoBrasilLiquidaOBoletoPagoComADataDoBanco()
+    Public Sub SicoobEBancoDoBrasilNumaExecucaoLiquidamOBoletoPagoComADataDoBanco()
         Fatura(4001, #12/10/2026#, 100D, strNossoNumero:="00031285570000004001", strBanco:="BANCO DO BRASIL")
         Fatura(4002, #12/10/2026#, 100D, strNossoNumero:="00031285570000004002", strBanco:="BANCO DO BRASIL")
         Dim strBoleto As String = "{{""numeroBoletoBB"":""{0}"",""codigoEstadoTituloCobranca"":{1},""valorPago"":{2},""dataVencimento"":""10.12.2026"",""dataRecebimentoTitulo"":""{3}""}}"
-        Using Bancos($"{{""bb"":{{""basic"":""ZGFsbWVyYS1iYjpzZWdyZWRv"",""boletos"":[{String.Format(strBoleto, "00031285570000004001", 6, 100, "14.12.2026")},{String.Format(strBoleto, "00031285570000004002", 1, 0, "")}]}}}}")
-            Executar("BANCO DO BRASIL")
+        Using Bancos($"{{""sicoob"":{{""clientId"":""dalmera-sicoob"",""boletos"":[]}},""bb"":{{""basic"":""ZGFsbWVyYS1iYjpzZWdyZWRv"",""boletos"":[" &
+                     $"{String.Format(strBoleto, "00031285570000004001", 6, 100, "14.12.2026")},{String.Format(strBoleto, "00031285570000004002", 1, 0, "")}]}}}}")
+            Executar("SICOOB;BANCO DO BRASIL")
         End Using
 
         Assert.Equal(1, Contar("nf", "numnf = 4001 AND flgst = 'P' AND datapag = '2026-12-14' AND banarrec = 2 AND banident = 'BANCO DO BRASIL'"))
         Assert.Equal("A", Situacao(4002))
         Assert.Equal(2, Directory.GetFiles(Pasta & "BANCODOBRASIL/arquivo/", "JSON_BOLETO_*.json").Length)
-        Assert.Equal(1, Contar("servicos", "executado AND NOT erro AND qtdtotal = 1 AND qtdexecutado = 1"))
+        Assert.Equal(1, Contar("servicos", "nome LIKE '% - BANCO DO BRASIL' AND executado AND NOT erro AND qtdtotal = 1 AND qtdexecutado = 1"))
+        Assert.Equal(1, Contar("servicos", "nome LIKE '% - SICOOB' AND executado AND NOT erro"))
     End Sub
 
     <Fact>
