@@ -2,10 +2,8 @@
 -- stand-in dos bancos (stubs/) em 127.0.0.1:18085 e as pastas para /var/tmp/dalmera; o
 -- README diz quais linhas trocar para os bancos reais.
 
-INSERT INTO banco (ban_id, nrbco, nome) VALUES
-    (1, '756', 'SICOOB'),
-    (2, '001', 'BANCO DO BRASIL'),
-    (3, '104', 'CAIXA ECONOMICA');
+-- BANCO: 756 Sicoob, 001 Banco do Brasil, 104 Caixa Econômica.
+INSERT INTO banco (ban_id, nrbco) VALUES (1, '756'), (2, '001'), (3, '104');
 
 INSERT INTO configuracoes (nome, tipo, valor) VALUES
     ('BANCOS.PIX', 'String', 'SICOOB'),

@@ -27,8 +27,7 @@ CREATE TABLE configuracoes (
 
 CREATE TABLE banco (
     ban_id integer PRIMARY KEY,
-    nrbco varchar(3),
-    nome varchar(60)
+    nrbco varchar(3)
 );
 
 CREATE TABLE nf (
