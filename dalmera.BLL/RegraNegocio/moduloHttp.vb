@@ -66,9 +66,11 @@ Namespace RegraNegocio
 
         ''' <summary>
         ''' Grava a resposta numa linha só, porque a importação para na primeira linha vazia, e
-        ''' devolve o nome do arquivo criado na pasta (que termina no separador).
+        ''' devolve o nome do arquivo criado na pasta (que termina no separador); sem itens na
+        ''' lista dada da resposta, não grava e devolve "".
         ''' </summary>
-        Function SalvarJson(strPasta As String, strPrefixo As String, objConteudo As JToken) As String
+        Function SalvarJson(strPasta As String, strPrefixo As String, objConteudo As JToken, strLista As String) As String
+            If objConteudo(strLista) Is Nothing OrElse Not objConteudo(strLista).HasValues Then Return ""
             Dim strNome As String = $"{strPrefixo}{Date.Now:yyyyMMddHHmmssfff}_{Guid.NewGuid():N}.json"
             File.WriteAllText(strPasta + strNome, objConteudo.ToString(Formatting.None))
             Return strNome

@@ -17,8 +17,7 @@ Namespace RegraNegocio
                                       intAgenciaBeneficiario As Integer, intContaBeneficiario As Integer, strPasta As String) As String
             Dim objResposta As JToken = Enviar("GET", $"{strUrlCobranca}/boletos?gw-dev-app-key={strGwDevAppKey}&indicadorSituacao={strIndicadorSituacao}" &
                                                $"&agenciaBeneficiario={intAgenciaBeneficiario}&contaBeneficiario={intContaBeneficiario}", "Bearer " & strToken, Nothing)
-            If objResposta("boletos") Is Nothing OrElse Not objResposta("boletos").HasValues Then Return ""
-            Return SalvarJson(strPasta, "JSON_BOLETO_", objResposta)
+            Return SalvarJson(strPasta, "JSON_BOLETO_", objResposta, "boletos")
         End Function
 
         ''' <summary>Um título: MENSAGEM "OK" quando o banco respondeu, com a data de recebimento como ele a manda (dd.mm.aaaa); senão o erro.</summary>

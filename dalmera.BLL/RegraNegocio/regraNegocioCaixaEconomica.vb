@@ -14,8 +14,7 @@ Namespace RegraNegocio
         ''' <summary>Os boletos pagos do beneficiário, gravados como JSON_BOLETO_ na pasta; devolve o nome, ou "" sem boletos.</summary>
         Public Function ListarBoletos(strUrlCobranca As String, strToken As String, strCodigoBeneficiario As String, strPasta As String) As String
             Dim objResposta As JToken = Enviar("GET", $"{strUrlCobranca}/boletos?codigoBeneficiario={strCodigoBeneficiario}&situacao=PAGO", "Bearer " & strToken, Nothing)
-            If objResposta("boletos") Is Nothing OrElse Not objResposta("boletos").HasValues Then Return ""
-            Return SalvarJson(strPasta, "JSON_BOLETO_", objResposta)
+            Return SalvarJson(strPasta, "JSON_BOLETO_", objResposta, "boletos")
         End Function
 
         ''' <summary>Baixa do boleto do beneficiário pelo nosso número; devolve a resposta do banco.</summary>

@@ -58,8 +58,7 @@ Namespace RegraNegocio
                                             strUrl As String, dataInicio As Date, dataFim As Date, strStatus As String, strPasta As String) As String
             Dim objResposta As JToken = Enviar("GET", $"{strUrl}?inicio={DataHora(dataInicio.Date)}&fim={DataHora(dataFim.Date.AddDays(1).AddSeconds(-1))}&status={strStatus}",
                                                "Bearer " & strToken, Nothing, strClientID, Certificado(strCertificadoPath, strCertificadoPassword))
-            If objResposta("cobs") Is Nothing OrElse Not objResposta("cobs").HasValues Then Return ""
-            Return SalvarJson(strPasta, "JSON_PIX_", objResposta)
+            Return SalvarJson(strPasta, "JSON_PIX_", objResposta, "cobs")
         End Function
 
         ''' <summary>Baixa do boleto híbrido pelo nosso número; devolve a resposta do banco.</summary>
