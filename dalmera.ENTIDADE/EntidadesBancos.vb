@@ -68,6 +68,7 @@ Public Class entidadeConsultarPixPorDataSicoob
         Public Property txid As String
         Public Property calendario As Calendario
         Public Property valor As Valor
+        Public Property pix As List(Of Pix)
     End Class
 
     Public Class Calendario
@@ -77,6 +78,10 @@ Public Class entidadeConsultarPixPorDataSicoob
 
     Public Class Valor
         Public Property original As Double
+    End Class
+
+    Public Class Pix
+        Public Property horario As Date
     End Class
 End Class
 

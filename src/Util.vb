@@ -23,7 +23,7 @@ Public Class classWindowsServiceRetornoBanco
                 ProcessarBanco(iBanco.Trim.ToUpper)
             Next
         Catch ex As Exception
-            MessageBox.Show("Ocorreu o erro: " & ex.Message & " - Rotina: RetornoBancos", "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MostrarErro("Ocorreu o erro: " & ex.Message & " - Rotina: RetornoBancos")
         End Try
     End Sub
 
@@ -151,5 +151,18 @@ Module moduleGlobal
 
         Return lRetorno
     End Function
+
+    ''' <summary>
+    ''' Shows the error dialog. With no desktop session (a Windows service, a scheduler, no
+    ''' display), Windows Forms throws instead; the message then goes to standard error and the
+    ''' run goes on.
+    ''' </summary>
+    Public Sub MostrarErro(strMensagem As String)
+        Try
+            MessageBox.Show(strMensagem, "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        Catch ex As Exception
+            Console.Error.WriteLine(strMensagem)
+        End Try
+    End Sub
 
 End Module

@@ -27,7 +27,7 @@ Public Class classGlobalRetornoBanco
     ''' <summary>
     ''' The dispatch is on TYPE.SCOPE.SICOOB with an exact, case-sensitive match. Any other
     ''' value returns an empty string. On an exception the function returns Nothing once the
-    ''' dialog is closed.
+    ''' error has been shown.
     ''' </summary>
     Public Function RetornoSicoob(ByRef objRetornoSicoob As entidadeRetornoSicoob, ByRef intTimeSleep As Integer, ByRef intIdServico As Integer) As String
 
@@ -45,8 +45,8 @@ Public Class classGlobalRetornoBanco
 
             Return strRetorno
         Catch ex As Exception
-            ' A modal MessageBox blocks this thread until someone dismisses it.
-            MessageBox.Show("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoSicoob" & "", "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            ' On a desktop the dialog blocks this thread until someone dismisses it.
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoSicoob" & "")
         End Try
 
     End Function
@@ -235,7 +235,7 @@ Public Class classGlobalRetornoBanco
             ' Only ID is set on a fresh entity, so Update_Erro receives just the service id.
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MessageBox.Show("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoSicoobBoletoHibrido" & "", "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoSicoobBoletoHibrido" & "")
         End Try
 
     End Function
@@ -323,7 +323,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MessageBox.Show("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoSicoobPix" & "", "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoSicoobPix" & "")
         End Try
 
     End Function
@@ -347,7 +347,7 @@ Public Class classGlobalRetornoBanco
             End If
 
         Catch ex As Exception
-            MessageBox.Show("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoSicoob" & "", "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoSicoob" & "")
         End Try
 
     End Function
@@ -473,7 +473,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MessageBox.Show("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoSicoobBoletoHibrido" & "", "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoSicoobBoletoHibrido" & "")
         End Try
 
     End Function
@@ -559,7 +559,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MessageBox.Show("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoSicoobPix" & "", "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoSicoobPix" & "")
         End Try
 
     End Function
@@ -657,14 +657,15 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MessageBox.Show("Ocorreu o Erro: " & Err.Description & " - Rotina: lSaveImportacaoArquivoRetornoSicoobBoletoHibrido" & "", "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: lSaveImportacaoArquivoRetornoSicoobBoletoHibrido" & "")
         End Try
 
     End Function
 
     ''' <summary>
     ''' For each completed pix charge, the invoices whose NOSSONUMERO equals the txid are found
-    ''' and settled. The payment date passed is the time of import.
+    ''' and settled. The payment date passed is the time the charge was paid (horario of its
+    ''' first pix), so a charge listed again in a later run is seen as the same payment.
     ''' </summary>
     Public Function lSaveImportacaoArquivoRetornoSicoobPix(ByRef vList As Object, ByRef strNomeArquivoRetorno As String, ByRef intIdServico As Integer)
 
@@ -710,7 +711,7 @@ Public Class classGlobalRetornoBanco
 
                                     ArquivoRetornoLiquidacoes(Convert.ToString(itemNfPix.NUMNF),
                                                               item.valor.original,
-                                                              DateTime.Now,
+                                                              item.pix(0).horario,
                                                               mDateFim,
                                                               "SICOOB",
                                                               objBanco.BAN_ID,
@@ -748,7 +749,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MessageBox.Show("Ocorreu o Erro: " & Err.Description & " - Rotina: lSaveImportacaoArquivoRetornoSicoobPix" & "", "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: lSaveImportacaoArquivoRetornoSicoobPix" & "")
         End Try
 
     End Function
@@ -827,7 +828,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MessageBox.Show("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoBancoDoBrasil" & "", "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoBancoDoBrasil" & "")
         End Try
 
     End Function
@@ -906,7 +907,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MessageBox.Show("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoBancoDoBrasil" & "", "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoBancoDoBrasil" & "")
         End Try
 
     End Function
@@ -1031,7 +1032,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MessageBox.Show("Ocorreu o Erro: " & Err.Description & " - Rotina: lSaveImportacaoArquivoRetornoBancoDoBrasil" & "", "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: lSaveImportacaoArquivoRetornoBancoDoBrasil" & "")
         End Try
 
     End Function
@@ -1087,7 +1088,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MessageBox.Show("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoCaixaEconomica" & "", "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoCaixaEconomica" & "")
         End Try
 
     End Function
@@ -1142,7 +1143,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MessageBox.Show("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoCaixaEconomica" & "", "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoCaixaEconomica" & "")
         End Try
 
     End Function
@@ -1225,7 +1226,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MessageBox.Show("Ocorreu o Erro: " & Err.Description & " - Rotina: lSaveImportacaoArquivoRetornoCaixaEconomica" & "", "Aviso de Erro", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: lSaveImportacaoArquivoRetornoCaixaEconomica" & "")
         End Try
 
     End Function

@@ -35,7 +35,7 @@ Public Class ImportacaoTeste
         Fatura(1001, #12/15/2026#, 100D, strNossoNumero:="TX1001")
         Fatura(1002, #12/15/2026#, 100D, strNossoNumero:="TX1002")
         File.WriteAllText(Pasta & "SICOOB/download/JSON_PIX_1.json",
-            "{""cobs"":[{""status"":""CONCLUIDA"",""txid"":""TX1001"",""calendario"":{""criacao"":""2026-12-14T00:00:00"",""expiracao"":86400},""valor"":{""original"":""100.00""}}," &
+            "{""cobs"":[{""status"":""CONCLUIDA"",""txid"":""TX1001"",""calendario"":{""criacao"":""2026-12-14T00:00:00"",""expiracao"":86400},""valor"":{""original"":""100.00""},""pix"":[{""horario"":""2026-12-14T10:00:00""}]}," &
             "{""status"":""ATIVA"",""txid"":""TX1002"",""calendario"":{""criacao"":""2026-12-14T00:00:00"",""expiracao"":86400},""valor"":{""original"":""100.00""}}]}")
 
         Call New classGlobalRetornoBanco().ImportacaoArquivoRetornoSicoob("JSON_PIX_1.json;", Servico())

@@ -40,13 +40,16 @@ Public Class RetornoBancosTeste
         Config("TYPE.SCOPE.SICOOB", "pix")
         Fatura(3001, Date.Today.AddDays(1), 100D, strNossoNumero:="TX3001")
         Fatura(3002, Date.Today.AddDays(1), 100D, strNossoNumero:="TX3002")
-        Dim strCob As String = "{{""txid"":""{0}"",""status"":""{1}"",""calendario"":{{""criacao"":""" & strHoje & "T00:00:00"",""expiracao"":86400}},""valor"":{{""original"":""100.00""}}}}"
+        Dim strCob As String = "{{""txid"":""{0}"",""status"":""{1}"",""calendario"":{{""criacao"":""" & strHoje & "T00:00:00"",""expiracao"":86400}},""valor"":{{""original"":""100.00""}}," &
+                               """pix"":[{{""txid"":""{0}"",""horario"":""" & strHoje & "T00:05:30""}}]}}"
         Using Bancos($"{{""sicoob"":{{""clientId"":""dalmera-sicoob"",""pix"":[{String.Format(strCob, "TX3001", "CONCLUIDA")},{String.Format(strCob, "TX3002", "ATIVA")}]}}}}")
+            Executar("SICOOB")
             Executar("SICOOB")
         End Using
 
-        Assert.Equal("P", Situacao(3001))
+        Assert.Equal(1, Contar("nf", "numnf = 3001 AND flgst = 'P' AND datapag = @p0", Date.Today.AddMinutes(5.5)))
         Assert.Equal("A", Situacao(3002))
+        Assert.Equal(0, Contar("convenios", "true") + Contar("devolucao", "true"))
         Assert.Equal(1, Contar("servicos", "executado AND NOT erro AND qtdtotal = 1 AND qtdexecutado = 1"))
     End Sub
 
@@ -65,6 +68,16 @@ Public Class RetornoBancosTeste
         Assert.Equal(2, Directory.GetFiles(Pasta & "BANCODOBRASIL/arquivo/", "JSON_BOLETO_*.json").Length)
         Assert.Equal(1, Contar("servicos", "nome LIKE '% - BANCO DO BRASIL' AND executado AND NOT erro AND qtdtotal = 1 AND qtdexecutado = 1"))
         Assert.Equal(1, Contar("servicos", "nome LIKE '% - SICOOB' AND executado AND NOT erro"))
+    End Sub
+
+    <Fact>
+    Public Sub SemDesktopUmBancoQueFalhaFicaMarcadoEOProximoSegue()
+        Environment.SetEnvironmentVariable("DISPLAY", Nothing)
+        Sql("UPDATE configuracoes SET valor = replace(valor, '127.0.0.1:18085', '127.0.0.1:1')")
+
+        Executar("SICOOB;BANCO DO BRASIL")
+
+        Assert.Equal(2, Contar("servicos", "executado AND erro"))
     End Sub
 
     <Fact>
