@@ -35,14 +35,12 @@ Public Class classWindowsServiceRetornoBanco
         Dim lID_Servico As Integer = 0
 
         Try
-            Dim lEntidadeServicosTMP As New entidadeServicos
-            lEntidadeServicosTMP.IDSERVICO = 1
-            lEntidadeServicosTMP.DATA = Date.Today
-            lEntidadeServicosTMP.EXECUTADO = False
-            lEntidadeServicosTMP.QTDTOTAL = 0
-            lEntidadeServicosTMP.QTDEXECUTADO = 0
-            lEntidadeServicosTMP.NOME = $"Serviço Retorno Bancos - {banco}"
-            lEntidadeServicos = lEntidadeServicosTMP
+            lEntidadeServicos.IDSERVICO = 1
+            lEntidadeServicos.DATA = Date.Today
+            lEntidadeServicos.EXECUTADO = False
+            lEntidadeServicos.QTDTOTAL = 0
+            lEntidadeServicos.QTDEXECUTADO = 0
+            lEntidadeServicos.NOME = $"Serviço Retorno Bancos - {banco}"
 
             lRepositorioServicos.Insert(lEntidadeServicos)
 
@@ -133,7 +131,7 @@ Module moduleGlobal
                         lRetorno = Convert.ToDouble(iEntidade.VALOR)
                     Case "Boolean", "BOOLEAN"
                         ' Only "True" or "TRUE" give True, so "true" gives False.
-                        lRetorno = IIf(iEntidade.VALOR = "True" Or iEntidade.VALOR = "TRUE", True, False)
+                        lRetorno = (iEntidade.VALOR = "True" Or iEntidade.VALOR = "TRUE")
                     Case Else
                         lRetorno = iEntidade.VALOR
                 End Select
