@@ -56,7 +56,7 @@ Public Class classGlobalRetornoBanco
     ''' folder. It returns the file names, each followed by ";". On an exception it marks the
     ''' service as error and returns Nothing, while files already written stay on disk.
     ''' </summary>
-    Public Function RetornoSicoobBoletoHibrido(ByRef objRetornoSicoob As entidadeRetornoSicoob, ByRef intTimeSleep As Integer, ByRef intIdServico As Integer, ByRef strTypeSocpe As String) As String
+    Public Function RetornoSicoobBoletoHibrido(ByRef objRetornoSicoob As entidadeRetornoSicoob, ByRef intTimeSleep As Integer, ByRef intIdServico As Integer, ByRef strTypeScope As String) As String
 
         Dim strResultadoFinal As String = String.Empty
         Dim strUrlToken As String = String.Empty
@@ -70,8 +70,8 @@ Public Class classGlobalRetornoBanco
         Dim intNumeroContrato As Integer = 0
         Dim strToken As String = String.Empty
         Dim strCodigoSituacao As String = String.Empty
-        Dim strRegraNegocioGlobal As regraNegocioGlobal = Nothing
-        Dim strRegraNegocioSicoob As regraNegocioSicoob = Nothing
+        Dim objRegraNegocioGlobal As regraNegocioGlobal = Nothing
+        Dim objRegraNegocioSicoob As regraNegocioSicoob = Nothing
         Dim objSolicitarMovimentacaoCarteiraCobrancaRegistradaBeneficiarioInformado As entidadeSolicitarMovimentacaoCarteiraCobrancaRegistradaBeneficiarioInformadoSicoob
         Dim objConsultarSituacaoSolicitacaoMovimentacao As entidadeConsultarSituacaoSolicitacaoMovimentacaoSicoob
         Dim objDownloadArquivoMovimentacao As entidadeDownloadArquivoMovimentacaoSicoob
@@ -81,8 +81,8 @@ Public Class classGlobalRetornoBanco
         Dim objRepositorioNf As repositorioNf = Nothing
 
         Try
-            strRegraNegocioGlobal = New regraNegocioGlobal
-            strRegraNegocioSicoob = New regraNegocioSicoob
+            objRegraNegocioGlobal = New regraNegocioGlobal
+            objRegraNegocioSicoob = New regraNegocioSicoob
             objSolicitarMovimentacaoCarteiraCobrancaRegistradaBeneficiarioInformado = New entidadeSolicitarMovimentacaoCarteiraCobrancaRegistradaBeneficiarioInformadoSicoob
             objConsultarSituacaoSolicitacaoMovimentacao = New entidadeConsultarSituacaoSolicitacaoMovimentacaoSicoob
             objDownloadArquivoMovimentacao = New entidadeDownloadArquivoMovimentacaoSicoob
@@ -123,13 +123,13 @@ Public Class classGlobalRetornoBanco
                 TempoEsperaEntreApi(intTimeSleep)
                 ' A new token is requested before every call, so no token has to outlive one
                 ' wait plus one request.
-                strToken = strRegraNegocioSicoob.GerarToken(
+                strToken = objRegraNegocioSicoob.GerarToken(
                     strUrlToken,
                     strClientID,
                     strCertificadoPath,
                     strCertificadoPassword,
                     strCertificadoTrustedServerPath,
-                    strTypeSocpe)
+                    strTypeScope)
 
                 ' This writes to the caller's object through ByRef. After the loop it is left
                 ' holding the last code, 6.
@@ -137,7 +137,7 @@ Public Class classGlobalRetornoBanco
 
                 'Solicitar movimentação da carteira de cobrança registrada sob a modalidade beneficiário informado
                 TempoEsperaEntreApi(intTimeSleep)
-                objSolicitarMovimentacaoCarteiraCobrancaRegistradaBeneficiarioInformado = strRegraNegocioSicoob.SolicitarMovimentacaoCarteiraCobrancaRegistradaBeneficiarioInformado(
+                objSolicitarMovimentacaoCarteiraCobrancaRegistradaBeneficiarioInformado = objRegraNegocioSicoob.SolicitarMovimentacaoCarteiraCobrancaRegistradaBeneficiarioInformado(
                     strToken,
                     strClientID,
                     strCertificadoPath,
@@ -152,13 +152,13 @@ Public Class classGlobalRetornoBanco
 
                     'Gerar Token
                     TempoEsperaEntreApi(intTimeSleep)
-                    strToken = strRegraNegocioSicoob.GerarToken(
+                    strToken = objRegraNegocioSicoob.GerarToken(
                         strUrlToken,
                         strClientID,
                         strCertificadoPath,
                         strCertificadoPassword,
                         strCertificadoTrustedServerPath,
-                        strTypeSocpe)
+                        strTypeScope)
 
                     'Consultar situação da Solicitação de Movimentação
                     'Status
@@ -166,7 +166,7 @@ Public Class classGlobalRetornoBanco
                     'P = Processado
                     'C = Cancelado
                     TempoEsperaEntreApi(intTimeSleep)
-                    objConsultarSituacaoSolicitacaoMovimentacao = strRegraNegocioSicoob.ConsultarSituacaoSolicitacaoMovimentacao(
+                    objConsultarSituacaoSolicitacaoMovimentacao = objRegraNegocioSicoob.ConsultarSituacaoSolicitacaoMovimentacao(
                     strToken,
                     strClientID,
                     strCertificadoPath,
@@ -186,17 +186,17 @@ Public Class classGlobalRetornoBanco
 
                                 'Gerar Token
                                 TempoEsperaEntreApi(intTimeSleep)
-                                strToken = strRegraNegocioSicoob.GerarToken(
+                                strToken = objRegraNegocioSicoob.GerarToken(
                                     strUrlToken,
                                     strClientID,
                                     strCertificadoPath,
                                     strCertificadoPassword,
                                     strCertificadoTrustedServerPath,
-                                    strTypeSocpe)
+                                    strTypeScope)
 
                                 'Download Arquivo Movimentação
                                 TempoEsperaEntreApi(intTimeSleep)
-                                objDownloadArquivoMovimentacao = strRegraNegocioSicoob.DownloadArquivoMovimentacao(
+                                objDownloadArquivoMovimentacao = objRegraNegocioSicoob.DownloadArquivoMovimentacao(
                                 strToken,
                                 strClientID,
                                 strCertificadoPath,
@@ -245,7 +245,7 @@ Public Class classGlobalRetornoBanco
     ''' ConsultarPixPorData saves the result to the download folder and returns a file name, or
     ''' a blank when there is none. The names come back ";"-terminated.
     ''' </summary>
-    Public Function RetornoSicoobPix(ByRef objRetornoSicoob As entidadeRetornoSicoob, ByRef intTimeSleep As Integer, ByRef intIdServico As Integer, ByRef strTypeSocpe As String) As String
+    Public Function RetornoSicoobPix(ByRef objRetornoSicoob As entidadeRetornoSicoob, ByRef intTimeSleep As Integer, ByRef intIdServico As Integer, ByRef strTypeScope As String) As String
 
         Dim strResultadoFinal As String = String.Empty
         Dim strUrlToken As String = String.Empty
@@ -256,13 +256,13 @@ Public Class classGlobalRetornoBanco
         Dim strUrlConsultarListaPixPorData As String = String.Empty
         Dim strToken As String = String.Empty
         Dim strRetornoPix As String = String.Empty
-        Dim strRegraNegocioSicoob As regraNegocioSicoob = Nothing
+        Dim objRegraNegocioSicoob As regraNegocioSicoob = Nothing
         Dim objServicos As entidadeServicos = Nothing
         Dim objRepositorioServicos As repositorioServicos = Nothing
 
         Try
 
-            strRegraNegocioSicoob = New regraNegocioSicoob
+            objRegraNegocioSicoob = New regraNegocioSicoob
             objServicos = New entidadeServicos
             objRepositorioServicos = New repositorioServicos
 
@@ -288,17 +288,17 @@ Public Class classGlobalRetornoBanco
 
                 'Gerar Token
                 TempoEsperaEntreApi(intTimeSleep)
-                strToken = strRegraNegocioSicoob.GerarToken(
+                strToken = objRegraNegocioSicoob.GerarToken(
                 strUrlToken,
                 strClientID,
                 strCertificadoPath,
                 strCertificadoPassword,
                 strCertificadoTrustedServerPath,
-                strTypeSocpe)
+                strTypeScope)
 
                 'Consultar Lista Pix Por Data
                 TempoEsperaEntreApi(intTimeSleep)
-                strRetornoPix = strRegraNegocioSicoob.ConsultarPixPorData(
+                strRetornoPix = objRegraNegocioSicoob.ConsultarPixPorData(
                 strToken,
                 strClientID,
                 strCertificadoPath,
