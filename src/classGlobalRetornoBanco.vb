@@ -361,15 +361,15 @@ Public Class classGlobalRetornoBanco
 
         Dim objServicos As New entidadeServicos
         Dim objRepositorioServicos As New repositorioServicos
-        Dim strNomeArquivoUltra As String
+        Dim strNomesArquivos As String
         Dim arrNomeArquivoRetorno As String()
 
         Try
             ' This drops the trailing ";" that the download routines append to every name. For
             ' example, "a.zip;b.zip;" becomes two names. An empty string makes Remove(-1)
             ' throw, and the service is then marked as error.
-            strNomeArquivoUltra = strNomeArquivoRetorno.Remove(strNomeArquivoRetorno.Length - 1)
-            arrNomeArquivoRetorno = strNomeArquivoUltra.Split(";")
+            strNomesArquivos = strNomeArquivoRetorno.Remove(strNomeArquivoRetorno.Length - 1)
+            arrNomeArquivoRetorno = strNomesArquivos.Split(";")
 
             For Each nomeArquivo In arrNomeArquivoRetorno
 
@@ -491,8 +491,8 @@ Public Class classGlobalRetornoBanco
 
             ' This drops the trailing ";" added by RetornoSicoobPix. An empty string makes
             ' Remove throw.
-            Dim strNomeArquivoUltra As String = strNomeArquivoRetorno.Remove(strNomeArquivoRetorno.Length - 1)
-            Dim arrNomeArquivoRetorno As String() = strNomeArquivoUltra.Split(";")
+            Dim strNomesArquivos As String = strNomeArquivoRetorno.Remove(strNomeArquivoRetorno.Length - 1)
+            Dim arrNomeArquivoRetorno As String() = strNomesArquivos.Split(";")
 
             For Each nomeArquivo In arrNomeArquivoRetorno
 
@@ -568,7 +568,7 @@ Public Class classGlobalRetornoBanco
     ''' Of the file types, only LIQUI changes any data. Each liquidation record is settled on
     ''' its own, and a failure is logged without stopping the rest.
     ''' </summary>
-    Public Function lSaveImportacaoArquivoRetornoSicoobBoletoHibrido(ByRef vList As Object, ByRef strNomeArquivoRetorno As String, ByRef intIdServico As Integer)
+    Public Function lSaveImportacaoArquivoRetornoSicoobBoletoHibrido(ByRef vList As Object, ByRef strTipoArquivo As String, ByRef intIdServico As Integer)
 
         Dim objBanco As New entidadeBanco
         Dim objServicos As New entidadeServicos
@@ -578,31 +578,31 @@ Public Class classGlobalRetornoBanco
 
         Try
 
-            If strNomeArquivoRetorno = "ENTR" Then
+            If strTipoArquivo = "ENTR" Then
 
                 For Each item As entidadeArquivoRetornoSicoobEntrada In vList
 
                 Next
 
-            ElseIf strNomeArquivoRetorno = "PROR" Then
+            ElseIf strTipoArquivo = "PROR" Then
 
                 For Each item As entidadeArquivoRetornoSicoobProrrogacoes In vList
 
                 Next
 
-            ElseIf strNomeArquivoRetorno = "AVENC" Then
+            ElseIf strTipoArquivo = "AVENC" Then
 
                 For Each item As entidadeArquivoRetornoSicoobAVencer In vList
 
                 Next
 
-            ElseIf strNomeArquivoRetorno = "VENC" Then
+            ElseIf strTipoArquivo = "VENC" Then
 
                 For Each item As entidadeArquivoRetornoSicoobVencido In vList
 
                 Next
 
-            ElseIf strNomeArquivoRetorno = "LIQUI" Then
+            ElseIf strTipoArquivo = "LIQUI" Then
 
                 ' The total is stored before processing and the executed count after, so a run
                 ' that stops midway leaves QTDTOTAL set and QTDEXECUTADO unchanged.
@@ -646,7 +646,7 @@ Public Class classGlobalRetornoBanco
                 objServicos.ID = intIdServico
                 objRepositorioServicos.Update_2(objServicos)
 
-            ElseIf strNomeArquivoRetorno = "BAIX" Then
+            ElseIf strTipoArquivo = "BAIX" Then
 
                 For Each item As entidadeArquivoRetornoSicoobBaixas In vList
 
@@ -667,7 +667,7 @@ Public Class classGlobalRetornoBanco
     ''' and settled. The payment date passed is the time the charge was paid (horario of its
     ''' first pix), so a charge listed again in a later run is seen as the same payment.
     ''' </summary>
-    Public Function lSaveImportacaoArquivoRetornoSicoobPix(ByRef vList As Object, ByRef strNomeArquivoRetorno As String, ByRef intIdServico As Integer)
+    Public Function lSaveImportacaoArquivoRetornoSicoobPix(ByRef vList As Object, ByRef strTipoArquivo As String, ByRef intIdServico As Integer)
 
         Dim objBanco As New entidadeBanco
         Dim objNfPix As New entidadeNfPix
@@ -679,7 +679,7 @@ Public Class classGlobalRetornoBanco
 
         Try
 
-            If strNomeArquivoRetorno = "RETORNOPIXSICOOB" Then
+            If strTipoArquivo = "RETORNOPIXSICOOB" Then
                 ' Both counters are zeroed here, because the settlement routine increments
                 ' intCountExecutado on the shared instance.
                 intCountGeral = 0
@@ -846,8 +846,8 @@ Public Class classGlobalRetornoBanco
 
             ' This drops the trailing ";" added by RetornoBancoDoBrasil. An empty string makes
             ' Remove throw.
-            Dim strNomeArquivoUltra As String = strNomeArquivoRetorno.Remove(strNomeArquivoRetorno.Length - 1)
-            Dim arrNomeArquivoRetorno As String() = strNomeArquivoUltra.Split(";")
+            Dim strNomesArquivos As String = strNomeArquivoRetorno.Remove(strNomeArquivoRetorno.Length - 1)
+            Dim arrNomeArquivoRetorno As String() = strNomesArquivos.Split(";")
 
             For Each nomeArquivo In arrNomeArquivoRetorno
 
@@ -916,7 +916,7 @@ Public Class classGlobalRetornoBanco
     ''' For each boleto in state 6, the invoices sharing its numeroBoletoBB are found. The title
     ''' is confirmed with the bank, and each invoice is settled using the bank's receipt date.
     ''' </summary>
-    Public Function lSaveImportacaoArquivoRetornoBancoDoBrasil(ByRef vList As Object, ByRef strNomeArquivoRetorno As String, ByRef intIdServico As Integer)
+    Public Function lSaveImportacaoArquivoRetornoBancoDoBrasil(ByRef vList As Object, ByRef strTipoArquivo As String, ByRef intIdServico As Integer)
 
         Dim strUrlToken As String = String.Empty
         Dim strBasic As String = String.Empty
@@ -936,7 +936,7 @@ Public Class classGlobalRetornoBanco
 
         Try
 
-            If strNomeArquivoRetorno = "RETORNOBOLETOSBB" Then
+            If strTipoArquivo = "RETORNOBOLETOSBB" Then
 
                 intCountGeral = 0
                 intCountExecutado = 0
@@ -1105,8 +1105,8 @@ Public Class classGlobalRetornoBanco
         Try
 
             ' This drops the trailing ";" added by RetornoCaixaEconomica.
-            Dim strNomeArquivoUltra As String = strNomeArquivoRetorno.Remove(strNomeArquivoRetorno.Length - 1)
-            Dim arrNomeArquivoRetorno As String() = strNomeArquivoUltra.Split(";")
+            Dim strNomesArquivos As String = strNomeArquivoRetorno.Remove(strNomeArquivoRetorno.Length - 1)
+            Dim arrNomeArquivoRetorno As String() = strNomesArquivos.Split(";")
 
             For Each nomeArquivo In arrNomeArquivoRetorno
 
@@ -1153,7 +1153,7 @@ Public Class classGlobalRetornoBanco
     ''' the boleto's payment and due dates. The listing already carries the payment date, so
     ''' there is no per-title call.
     ''' </summary>
-    Public Function lSaveImportacaoArquivoRetornoCaixaEconomica(ByRef vList As Object, ByRef strNomeArquivoRetorno As String, ByRef intIdServico As Integer)
+    Public Function lSaveImportacaoArquivoRetornoCaixaEconomica(ByRef vList As Object, ByRef strTipoArquivo As String, ByRef intIdServico As Integer)
 
         Dim objBanco As New entidadeBanco
         Dim objNfPix As New entidadeNfPix
@@ -1165,7 +1165,7 @@ Public Class classGlobalRetornoBanco
 
         Try
 
-            If strNomeArquivoRetorno = "RETORNOBOLETOSCAIXA" Then
+            If strTipoArquivo = "RETORNOBOLETOSCAIXA" Then
 
                 intCountGeral = 0
                 intCountExecutado = 0
