@@ -1905,12 +1905,10 @@ Public Class classGlobalRetornoBanco
     ''' </summary>
     Private Sub BaixaBoletoHibrido(ByVal objNfPix As entidadeNfPix, ByVal objNf As entidadeNf)
 
-        Dim objRepositorioNfPix As New repositorioNfPix
         Dim objConfiguracoes As New entidadeConfiguracoes
         Dim objRepositorioConfiguracoes As New repositorioConfiguracoes
         Dim objClassBaixaBanco As New classGlobalBaixaBanco
-        Dim strcliente As String
-        Dim LiquidacaoAutomatica As Object
+        Dim strBaixaAutomatica As String
         Dim strConfiguracao As String = String.Empty
 
         Select Case objNfPix.BANIDENT.ToUpper().Trim()
@@ -1926,20 +1924,18 @@ Public Class classGlobalRetornoBanco
 
         objConfiguracoes.NOME = strConfiguracao
 
-        Dim intCountCon As IList(Of entidadeConfiguracoes) = objRepositorioConfiguracoes.Select(objConfiguracoes)
+        Dim lstConfiguracoes As IList(Of entidadeConfiguracoes) = objRepositorioConfiguracoes.Select(objConfiguracoes)
 
         ' Checking that the setting exists first means GetConfig is never called for a missing
         ' key. An absent setting counts as "N".
-        LiquidacaoAutomatica = IIf(intCountCon.Count <> 0, True, False)
-
-        If LiquidacaoAutomatica = True Then
-            strcliente = Trim(GetConfig(strConfiguracao, Nothing, Nothing, ""))
+        If lstConfiguracoes.Count <> 0 Then
+            strBaixaAutomatica = Trim(GetConfig(strConfiguracao, Nothing, Nothing, ""))
         Else
-            strcliente = "N"
+            strBaixaAutomatica = "N"
         End If
 
         'BAIXA LIQUIDACAO BOLETO HIBRIDO
-        If strcliente = "S" Then
+        If strBaixaAutomatica = "S" Then
 
             Dim objEntidadeBoletoHibrido As New entidadeBoletoHibrido
             objEntidadeBoletoHibrido.NUMNF = objNfPix.NUMNF
@@ -1967,12 +1963,10 @@ Public Class classGlobalRetornoBanco
     ''' </summary>
     Private Sub BaixaPix(ByVal objNfPix As entidadeNfPix, ByVal objNf As entidadeNf)
 
-        Dim objRepositorioNfPix As New repositorioNfPix
         Dim objConfiguracoes As New entidadeConfiguracoes
         Dim objRepositorioConfiguracoes As New repositorioConfiguracoes
         Dim objClassBaixaBanco As New classGlobalBaixaBanco
-        Dim strcliente As String
-        Dim LiquidacaoAutomatica As Object
+        Dim strBaixaAutomatica As String
         Dim strConfiguracao As String = String.Empty
 
         Select Case objNfPix.BANIDENT.ToUpper().Trim()
@@ -1984,19 +1978,17 @@ Public Class classGlobalRetornoBanco
 
         objConfiguracoes.NOME = strConfiguracao
 
-        Dim intCountCon As IList(Of entidadeConfiguracoes) = objRepositorioConfiguracoes.Select(objConfiguracoes)
+        Dim lstConfiguracoes As IList(Of entidadeConfiguracoes) = objRepositorioConfiguracoes.Select(objConfiguracoes)
 
         ' An absent setting counts as "N", so no write-off is sent.
-        LiquidacaoAutomatica = IIf(intCountCon.Count <> 0, True, False)
-
-        If LiquidacaoAutomatica = True Then
-            strcliente = Trim(GetConfig(strConfiguracao, Nothing, Nothing, ""))
+        If lstConfiguracoes.Count <> 0 Then
+            strBaixaAutomatica = Trim(GetConfig(strConfiguracao, Nothing, Nothing, ""))
         Else
-            strcliente = "N"
+            strBaixaAutomatica = "N"
         End If
 
         'BAIXA LIQUIDACAO PIX
-        If strcliente = "S" Then
+        If strBaixaAutomatica = "S" Then
 
             Dim objEntidadePix As New entidadePix
             objEntidadePix.TXID = objNfPix.NOSSONUMERO
