@@ -77,8 +77,6 @@ Public Class classGlobalRetornoBanco
         Dim objDownloadArquivoMovimentacao As entidadeDownloadArquivoMovimentacaoSicoob
         Dim objServicos As entidadeServicos = Nothing
         Dim objRepositorioServicos As repositorioServicos = Nothing
-        Dim objNf As entidadeNf = Nothing
-        Dim objRepositorioNf As repositorioNf = Nothing
 
         Try
             objRegraNegocioGlobal = New regraNegocioGlobal
@@ -88,8 +86,6 @@ Public Class classGlobalRetornoBanco
             objDownloadArquivoMovimentacao = New entidadeDownloadArquivoMovimentacaoSicoob
             objServicos = New entidadeServicos
             objRepositorioServicos = New repositorioServicos
-            objNf = New entidadeNf
-            objRepositorioNf = New repositorioNf
 
             strUrlToken = GetConfig("URL.TOKEN.SICOOB", Nothing, Nothing, "")
             strClientID = GetConfig("CLIENTID.SICOOB", Nothing, Nothing, "")
@@ -1262,10 +1258,6 @@ Public Class classGlobalRetornoBanco
         ' DEVOLUCAO
         Dim objDevolucao As New entidadeDevolucao
         Dim objRepositorioDevolucao As New repositorioDevolucao
-
-        ' SERVICOS
-        Dim objServicos As New entidadeServicos
-        Dim objRepositorioServicos As New repositorioServicos
 
         ' NF PIX
         Dim objNfPix As New entidadeNfPix
