@@ -46,7 +46,7 @@ Public Class classGlobalRetornoBanco
             Return strRetorno
         Catch ex As Exception
             ' On a desktop the dialog blocks this thread until someone dismisses it.
-            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoSicoob" & "")
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoSicoob")
         End Try
 
     End Function
@@ -231,7 +231,7 @@ Public Class classGlobalRetornoBanco
             ' Only ID is set on a fresh entity, so Update_Erro receives just the service id.
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoSicoobBoletoHibrido" & "")
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoSicoobBoletoHibrido")
         End Try
 
     End Function
@@ -319,7 +319,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoSicoobPix" & "")
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoSicoobPix")
         End Try
 
     End Function
@@ -343,7 +343,7 @@ Public Class classGlobalRetornoBanco
             End If
 
         Catch ex As Exception
-            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoSicoob" & "")
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoSicoob")
         End Try
 
     End Function
@@ -409,27 +409,27 @@ Public Class classGlobalRetornoBanco
                                     Dim strTipoArquivo As String = String.Empty
 
                                     'Carrega arquivo json entrada
-                                    If (entry.Name.ToString().ToUpper() Like "*ENTR*") Then
+                                    If (entry.Name.ToUpper() Like "*ENTR*") Then
                                         obj = JsonConvert.DeserializeObject(Of List(Of entidadeArquivoRetornoSicoobEntrada))(strResultado)
                                         strTipoArquivo = "ENTR"
                                         'Carrega arquivo json prorrogações
-                                    ElseIf (entry.Name.ToString().ToUpper() Like "*PROR*") Then
+                                    ElseIf (entry.Name.ToUpper() Like "*PROR*") Then
                                         obj = JsonConvert.DeserializeObject(Of List(Of entidadeArquivoRetornoSicoobProrrogacoes))(strResultado)
                                         strTipoArquivo = "PROR"
                                         'Carrega arquivo json a vencer
-                                    ElseIf (entry.Name.ToString().ToUpper() Like "*AVENC*") Then
+                                    ElseIf (entry.Name.ToUpper() Like "*AVENC*") Then
                                         obj = JsonConvert.DeserializeObject(Of List(Of entidadeArquivoRetornoSicoobAVencer))(strResultado)
                                         strTipoArquivo = "AVENC"
                                         'Carrega arquivo json vencido
-                                    ElseIf (entry.Name.ToString().ToUpper() Like "*VENC*") Then
+                                    ElseIf (entry.Name.ToUpper() Like "*VENC*") Then
                                         obj = JsonConvert.DeserializeObject(Of List(Of entidadeArquivoRetornoSicoobVencido))(strResultado)
                                         strTipoArquivo = "VENC"
                                         'Carrega arquivo json liquidações
-                                    ElseIf (entry.Name.ToString().ToUpper() Like "*LIQUI*") Then
+                                    ElseIf (entry.Name.ToUpper() Like "*LIQUI*") Then
                                         obj = JsonConvert.DeserializeObject(Of List(Of entidadeArquivoRetornoSicoobLiquidacoes))(strResultado)
                                         strTipoArquivo = "LIQUI"
                                         'Carrega arquivo json baixas
-                                    ElseIf (entry.Name.ToString().ToUpper() Like "*BAIX*") Then
+                                    ElseIf (entry.Name.ToUpper() Like "*BAIX*") Then
                                         obj = JsonConvert.DeserializeObject(Of List(Of entidadeArquivoRetornoSicoobBaixas))(strResultado)
                                         strTipoArquivo = "BAIX"
                                     End If
@@ -447,7 +447,7 @@ Public Class classGlobalRetornoBanco
 
                             End If
 
-                            If entry.Name.ToString().ToUpper() Like "*LIQUI*" Then
+                            If entry.Name.ToUpper() Like "*LIQUI*" Then
                                 ' Only liquidation files are kept, moved to the archive
                                 ' folder. File.Move throws if a file with that name is already
                                 ' there.
@@ -469,7 +469,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoSicoobBoletoHibrido" & "")
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoSicoobBoletoHibrido")
         End Try
 
     End Function
@@ -523,7 +523,7 @@ Public Class classGlobalRetornoBanco
                         Dim strTipoArquivo As String = String.Empty
 
                         'Carrega arquivo json pix
-                        If nomeArquivo.ToString().ToUpper() Like "*JSON_PIX_*" Then
+                        If nomeArquivo.ToUpper() Like "*JSON_PIX_*" Then
                             obj = JsonConvert.DeserializeObject(Of entidadeConsultarPixPorDataSicoob)(strResultado)
                             strTipoArquivo = "RETORNOPIXSICOOB"
 
@@ -539,7 +539,7 @@ Public Class classGlobalRetornoBanco
 
                     ' Only names containing "JSON_BOLETO_" are moved to the archive folder.
                     ' Every other file, including "JSON_PIX_" ones, is deleted after reading.
-                    If nomeArquivo.ToString().ToUpper() Like "*JSON_BOLETO_*" Then
+                    If nomeArquivo.ToUpper() Like "*JSON_BOLETO_*" Then
                         File.Move(strCaminhoDirDescomprimir, strCaminhoMoverArquivo)
                     Else
                         File.Delete(strCaminhoDirDescomprimir)
@@ -555,7 +555,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoSicoobPix" & "")
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoSicoobPix")
         End Try
 
     End Function
@@ -653,7 +653,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: lSaveImportacaoArquivoRetornoSicoobBoletoHibrido" & "")
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: lSaveImportacaoArquivoRetornoSicoobBoletoHibrido")
         End Try
 
     End Function
@@ -725,7 +725,7 @@ Public Class classGlobalRetornoBanco
                         objLogServicos.IDSERVICO = 1
                         objLogServicos.NOME = "Serviço Retorno Bancos - SICOOB"
                         objLogServicos.DATA = DateTime.Now
-                        objLogServicos.ERRO = "NUMNF = " & item.txid & " - VALOR LIQUIDO = " & item.valor.original & " - DATA LIQUIDAÇÃO = " & DateTime.Now & ""
+                        objLogServicos.ERRO = "NUMNF = " & item.txid & " - VALOR LIQUIDO = " & item.valor.original & " - DATA LIQUIDAÇÃO = " & DateTime.Now
                         objRepositorioLogServicos.Insert(objLogServicos)
                     End Try
 
@@ -745,7 +745,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: lSaveImportacaoArquivoRetornoSicoobPix" & "")
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: lSaveImportacaoArquivoRetornoSicoobPix")
         End Try
 
     End Function
@@ -824,7 +824,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoBancoDoBrasil" & "")
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoBancoDoBrasil")
         End Try
 
     End Function
@@ -876,7 +876,7 @@ Public Class classGlobalRetornoBanco
                         Dim strTipoArquivo As String = String.Empty
 
                         'Carrega arquivo json boletos
-                        If nomeArquivo.ToString().ToUpper() Like "*JSON_BOLETO_*" Then
+                        If nomeArquivo.ToUpper() Like "*JSON_BOLETO_*" Then
                             obj = JsonConvert.DeserializeObject(Of entidadeArquivoRetornoBancoDoBrasil)(strResultado)
                             strTipoArquivo = "RETORNOBOLETOSBB"
                             ' boletos must not be Nothing, or Count throws and the remaining
@@ -888,7 +888,7 @@ Public Class classGlobalRetornoBanco
 
                     End If
 
-                    If nomeArquivo.ToString().ToUpper() Like "*JSON_BOLETO_*" Then
+                    If nomeArquivo.ToUpper() Like "*JSON_BOLETO_*" Then
                         File.Move(strCaminhoDirDescomprimir, strCaminhoMoverArquivo)
                     Else
                         File.Delete(strCaminhoDirDescomprimir)
@@ -903,7 +903,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoBancoDoBrasil" & "")
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoBancoDoBrasil")
         End Try
 
     End Function
@@ -1028,7 +1028,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: lSaveImportacaoArquivoRetornoBancoDoBrasil" & "")
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: lSaveImportacaoArquivoRetornoBancoDoBrasil")
         End Try
 
     End Function
@@ -1084,7 +1084,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoCaixaEconomica" & "")
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: RetornoCaixaEconomica")
         End Try
 
     End Function
@@ -1111,7 +1111,7 @@ Public Class classGlobalRetornoBanco
 
                 If File.Exists(strCaminhoDirBuscarArquivo) Then
 
-                    If nomeArquivo.ToString().ToUpper() Like "*JSON_BOLETO_*" Then
+                    If nomeArquivo.ToUpper() Like "*JSON_BOLETO_*" Then
 
                         ' ListarBoletos saves the reply on one line.
                         Dim strResultado As String = File.ReadAllText(strCaminhoDirBuscarArquivo)
@@ -1139,7 +1139,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoCaixaEconomica" & "")
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: ImportacaoArquivoRetornoCaixaEconomica")
         End Try
 
     End Function
@@ -1222,7 +1222,7 @@ Public Class classGlobalRetornoBanco
         Catch ex As Exception
             objServicos.ID = intIdServico
             objRepositorioServicos.Update_Erro(objServicos)
-            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: lSaveImportacaoArquivoRetornoCaixaEconomica" & "")
+            MostrarErro("Ocorreu o Erro: " & Err.Description & " - Rotina: lSaveImportacaoArquivoRetornoCaixaEconomica")
         End Try
 
     End Function
