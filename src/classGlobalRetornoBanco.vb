@@ -498,14 +498,11 @@ Public Class classGlobalRetornoBanco
 
                 If File.Exists(strCaminhoDirBuscarArquivo) Then
 
-                    ' This is the same path as the one being searched. The file is read where
-                    ' it was downloaded.
-                    Dim strCaminhoDirDescomprimir As String = GetConfig("CAMINHO.DOWNLOADARQUIVOMOVIMENTACAO.SICOOB", Nothing, Nothing, "") + nomeArquivo
                     Dim strCaminhoMoverArquivo As String = GetConfig("CAMINHO.MOVEDOWNLOADARQUIVOMOVIMENTACAO.SICOOB", Nothing, Nothing, "") + nomeArquivo
 
                     Dim strResultado As String = ""
 
-                    reader = New StreamReader(strCaminhoDirDescomprimir)
+                    reader = New StreamReader(strCaminhoDirBuscarArquivo)
                     strLinha = reader.ReadLine()
 
                     ' Reading stops at the first empty line as well as at end of file, because
@@ -540,9 +537,9 @@ Public Class classGlobalRetornoBanco
                     ' Only names containing "JSON_BOLETO_" are moved to the archive folder.
                     ' Every other file, including "JSON_PIX_" ones, is deleted after reading.
                     If nomeArquivo.ToUpper() Like "*JSON_BOLETO_*" Then
-                        File.Move(strCaminhoDirDescomprimir, strCaminhoMoverArquivo)
+                        File.Move(strCaminhoDirBuscarArquivo, strCaminhoMoverArquivo)
                     Else
-                        File.Delete(strCaminhoDirDescomprimir)
+                        File.Delete(strCaminhoDirBuscarArquivo)
                     End If
 
                 End If
@@ -853,12 +850,11 @@ Public Class classGlobalRetornoBanco
 
                 If File.Exists(strCaminhoDirBuscarArquivo) Then
 
-                    Dim strCaminhoDirDescomprimir As String = GetConfig("CAMINHO.DOWNLOADARQUIVOMOVIMENTACAO.BANCODOBRASIL", Nothing, Nothing, "") + nomeArquivo
                     Dim strCaminhoMoverArquivo As String = GetConfig("CAMINHO.MOVEDOWNLOADARQUIVOMOVIMENTACAO.BANCODOBRASIL", Nothing, Nothing, "") + nomeArquivo
 
                     Dim strResultado As String = ""
 
-                    reader = New StreamReader(strCaminhoDirDescomprimir)
+                    reader = New StreamReader(strCaminhoDirBuscarArquivo)
                     strLinha = reader.ReadLine()
 
                     ' Reading stops at the first empty line as well as at end of file, because
@@ -889,9 +885,9 @@ Public Class classGlobalRetornoBanco
                     End If
 
                     If nomeArquivo.ToUpper() Like "*JSON_BOLETO_*" Then
-                        File.Move(strCaminhoDirDescomprimir, strCaminhoMoverArquivo)
+                        File.Move(strCaminhoDirBuscarArquivo, strCaminhoMoverArquivo)
                     Else
-                        File.Delete(strCaminhoDirDescomprimir)
+                        File.Delete(strCaminhoDirBuscarArquivo)
                     End If
 
                 End If
