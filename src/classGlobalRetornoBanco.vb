@@ -1239,13 +1239,13 @@ Public Class classGlobalRetornoBanco
         ' NOTA
         Dim objNf As New entidadeNf
         Dim objRepositorioNf As New repositorioNf
-        Dim objNf_1 As Object
+        Dim lstNf As Object
         Dim objNf_CANCELADA As Object
 
         ' CONCORTE
         Dim objConcorte As New entidadeConcorte
         Dim objRepositorioConcorte As New repositorioConcorte
-        Dim objConcorte_1 As Object
+        Dim lstConcorte As Object
 
         ' CONVENIOS
         Dim objConvenios As New entidadeConvenios
@@ -1262,16 +1262,16 @@ Public Class classGlobalRetornoBanco
         ' ARRECADACAO AUTOMATICA
         Dim objArrecadacaoAutomatica As New entidadeArrecadacaoAutomatica
         Dim objRepositorioArrecadacaoAutomatica As New repositorioArrecadacaoAutomatica
-        Dim objArrecadacaoAutomatica_1 As Object
+        Dim lstArrecadacaoAutomatica As Object
 
         ' This conversion uses the current culture and throws FormatException when the bank's
         ' number is not numeric. The caller then logs the record.
         objNf.NUMNF = Convert.ToDouble(strNumNF)
-        objNf_1 = objRepositorioNf.Select_22(objNf)
+        lstNf = objRepositorioNf.Select_22(objNf)
 
-        If objNf_1.Count <> 0 Then
+        If lstNf.Count <> 0 Then
 
-            For Each objNew As entidadeNf In objNf_1
+            For Each objNew As entidadeNf In lstNf
 
                 ' This is a fresh copy for each row, so the one-day shift below never builds
                 ' up across several rows with the same NUMNF.
@@ -1313,13 +1313,13 @@ Public Class classGlobalRetornoBanco
                             objConcorte.LIVRO = objNew.LIVRO
                             objConcorte.CONTA = objNew.CONTA
                             objConcorte.NUMNF = objNew.NUMNF
-                            objConcorte_1 = objRepositorioConcorte.Select_1(objConcorte)
+                            lstConcorte = objRepositorioConcorte.Select_1(objConcorte)
 
                             ' Concorte is updated only when exactly one row matches. With zero
                             ' or several matches, it is left unchanged.
-                            If objConcorte_1.Count = 1 Then
+                            If lstConcorte.Count = 1 Then
 
-                                objConcorte = objConcorte_1(0)
+                                objConcorte = lstConcorte(0)
                                 objConcorte.DATAPAG = dataPagamentoLiquidacao
                                 objConcorte.SIT = "P"
                                 objRepositorioConcorte.Update_3(objConcorte)
@@ -1529,9 +1529,9 @@ Public Class classGlobalRetornoBanco
                                 ' account, value, date, bank and UF. If one exists, this
                                 ' payment was already handled and the whole cancelled-invoice
                                 ' branch is skipped, including the count.
-                                objArrecadacaoAutomatica_1 = objRepositorioArrecadacaoAutomatica.Select(objArrecadacaoAutomatica)
+                                lstArrecadacaoAutomatica = objRepositorioArrecadacaoAutomatica.Select(objArrecadacaoAutomatica)
 
-                                If objArrecadacaoAutomatica_1.Count = 0 Then
+                                If lstArrecadacaoAutomatica.Count = 0 Then
 
                                     ' This looks up the invoices linked to this cancelled one
                                     ' through CANCELADA_NUMNF. With no linked invoice, the
@@ -1561,11 +1561,11 @@ Public Class classGlobalRetornoBanco
                                                 objConcorte.LIVRO = itemNotaCancelada.LIVRO
                                                 objConcorte.CONTA = itemNotaCancelada.CONTA
                                                 objConcorte.NUMNF = itemNotaCancelada.NUMNF
-                                                objConcorte_1 = objRepositorioConcorte.Select_1(objConcorte)
+                                                lstConcorte = objRepositorioConcorte.Select_1(objConcorte)
 
-                                                If objConcorte_1.Count = 1 Then
+                                                If lstConcorte.Count = 1 Then
 
-                                                    objConcorte = objConcorte_1(0)
+                                                    objConcorte = lstConcorte(0)
                                                     objConcorte.DATAPAG = dataPagamentoLiquidacao
                                                     objConcorte.SIT = "P"
                                                     objRepositorioConcorte.Update_3(objConcorte)
@@ -1871,11 +1871,11 @@ Public Class classGlobalRetornoBanco
 
         Dim objRepositorioBanco As New repositorioBanco
 
-        Dim objBanco_1 As Object = objRepositorioBanco.Select_1(objBanco)
-        If objBanco_1.Count > 0 Then
-            For Each item1 As entidadeBanco In objBanco_1
+        Dim lstBanco As Object = objRepositorioBanco.Select_1(objBanco)
+        If lstBanco.Count > 0 Then
+            For Each itemBanco As entidadeBanco In lstBanco
                 Try
-                    objBanco = item1
+                    objBanco = itemBanco
                 Catch ex As Exception
 
                 End Try
